@@ -472,7 +472,7 @@ Public Class Form1
                         Else
 
                             sai_hi = sai_hi - 3
-                            Dim element = WebBrowser1.Document.Forms(m).DomElement("period")
+                            Dim element = WebBrowser1.Document.Forms(1).DomElement("period")
                             element.selectedindex = sai_hi
                             element.fireEvent("onchange")
 
@@ -503,7 +503,7 @@ Public Class Form1
 
                         Else
 
-                            Dim element = WebBrowser1.Document.Forms(m).DomElement("hour")
+                            Dim element = WebBrowser1.Document.Forms(1).DomElement("hour")
                             element.selectedindex = 0
                             element.fireEvent("onchange")
 
@@ -531,7 +531,7 @@ Public Class Form1
                             If sai_ji >= 6 Then
                                 sai_ji = sai_ji - 1
                             End If
-                            Dim element = WebBrowser1.Document.Forms(m).DomElement("hour")
+                            Dim element = WebBrowser1.Document.Forms(1).DomElement("hour")
                             element.selectedindex = sai_ji
                             element.fireEvent("onchange")
 
