@@ -287,8 +287,8 @@ Public Class Form1
 
         If hassou_narabikae = True Then
             If hassou_zenkai <> hassou_konkai Then
-                If sai_souryou_suuti = 1 Then
-                    WebBrowser1.Document.All("ship_fee_free_flg").SetAttribute("value", sai_souryou_suuti)
+                If sai_souryou_suuti = "出品者負担" Then
+                    WebBrowser1.Document.All("ship_fee_free_flg").SetAttribute("value", 1)
                 End If
                 dousa_furagu = 5
                 Dim n As Integer
