@@ -390,7 +390,7 @@ Public Class Form1
                 kaisi = InStr(kaisi, htmlnaiyou, ">")
                 itemdesuu = InStr(kaisi, htmlnaiyou, "</textarea>") - kaisi
                 setumeibun = htmlnaiyou.Substring(kaisi, itemdesuu - 1)
-                setumeibun = setumeibun.Replace("&#10;", vbCrLf)
+                setumeibun = WebUtility.HtmlDecode(setumeibun.Replace("&#10;", vbCrLf))
 
                 If LenB(setumeibun) > 1000 Then
                     setumeibun = StrConv(setumeibun, VbStrConv.Narrow, 1041)
