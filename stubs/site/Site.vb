@@ -119,18 +119,18 @@ Module Site
         Return Layout("<p>出品する商品の情報を入力してください</p><form method=""post"" action=""_ex1?c=" & category & """>" &
             SubmitButton("　　画像アップロード　　") & String.Join(" ", images) &
             "タイトル" & TextBox("ttl", "") & "説明<textarea name=""cmt""></textarea>" &
-            "重さ" & List("wei", "-", "50", "100", "150", "250", "500", "1000", "2000", "4000", "6000", "8000", "11000", "12000", "14000", "16000", "18000", "21000", "25000", "30000") &
-            "大きさ" & List("siz", "-", "60", "80", "100", "120", "140", "160", "170") &
+            "重さ" & List("wei", "", "-", "50", "100", "150", "250", "500", "1000", "2000", "4000", "6000", "8000", "11000", "12000", "14000", "16000", "18000", "21000", "25000", "30000") &
+            "大きさ" & List("siz", "", "-", "60", "80", "100", "120", "140", "160", "170") &
             "価格" & TextBox("pri", "") & "上限価格" & TextBox("upri", "") & CommonFields("　　　　　次　へ　　　　　") & "</form>")
     End Function
 
     ' The fields that the relist and the new-listing forms share, with their buttons.
     Private Function CommonFields(finalButton As String) As String
-        Return "期間" & List("period", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12", "13", "14") &
-            "終了時" & List("hour", "0", "1", "2", "3", "4", "6", "7", "8", "9", "10", "11", "12", "13", "14", "15", "16", "17", "18", "19", "20", "21", "22", "23") &
-            "再出品" & List("retry_init", "0", "1", "2", "3") & "個数" & TextBox("item_num", "1") &
-            "<input type=""checkbox"" name=""t2"" value=""1"">モバペイ" & "状態" & List("item_condition", "1", "2", "3", "4", "5", "6") &
-            "送料" & List("ship_fee_free_flg", "0", "1") & "発送方法 " & String.Join(" ", shipping) & SubmitButton("変更する") &
+        Return "期間" & List("period", "7", "3", "4", "5", "6", "7", "8", "9", "10", "11", "12", "13", "14") &
+            "終了時" & List("hour", "12", "0", "1", "2", "3", "4", "6", "7", "8", "9", "10", "11", "12", "13", "14", "15", "16", "17", "18", "19", "20", "21", "22", "23") &
+            "再出品" & List("retry_init", "", "0", "1", "2", "3") & "個数" & TextBox("item_num", "1") &
+            "<input type=""checkbox"" name=""t2"" value=""1"">モバペイ" & "状態" & List("item_condition", "", "1", "2", "3", "4", "5", "6") &
+            "送料" & List("ship_fee_free_flg", "", "0", "1") & "発送方法 " & String.Join(" ", shipping) & SubmitButton("変更する") &
             SubmitButton(finalButton)
     End Function
 
@@ -155,8 +155,10 @@ Module Site
         Return "<input type=""submit"" name=""b"" value=""" & value & """>"
     End Function
 
-    Private Function List(name As String, ParamArray values As String()) As String
-        Return "<select name=""" & name & """>" & String.Concat(values.Select(Function(value) "<option value=""" & value & """>" & value & "</option>")) & "</select>"
+    ' A select list, with the option that it shows at first.
+    Private Function List(name As String, chosen As String, ParamArray values As String()) As String
+        Return "<select name=""" & name & """>" & String.Concat(values.Select(Function(value) "<option value=""" & value & """" &
+            If(value = chosen, " selected", "") & ">" & value & "</option>")) & "</select>"
     End Function
 
     ' The posted fields: URL-encoded, or multipart where a file stands as "name (size bytes)".
