@@ -2,7 +2,7 @@
 ' a line, it writes the encrypted hand-off file beside the chosen exe with the key that exe
 ' reads, starts the exe, waits for it and prints the result code it wrote on close.
 '   mono caller.exe PATH/mbokSAI.exe|PATH/mbokSIN.exe VALUES-FILE
-Module Caller
+Public Module Caller
     Sub Main(args As String())
         Dim exe = IO.Path.GetFullPath(args(0))
         Dim relist = IO.Path.GetFileName(exe).ToLowerInvariant() = "mboksai.exe"
