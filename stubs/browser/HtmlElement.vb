@@ -10,7 +10,7 @@ Namespace Global.System.Windows.Forms
         Friend ReadOnly Form As HtmlElement
         Friend ReadOnly Attributes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Options As New List(Of HtmlElement)
-        Public ReadOnly Property TagName As String
+        Friend ReadOnly TagName As String
 
         Friend Sub New(document As HtmlDocument, tagName As String, form As HtmlElement)
             Me.Document = document
@@ -135,7 +135,7 @@ Namespace Global.System.Windows.Forms
         Private Function IsSent(button As HtmlElement) As Boolean
             If GetAttribute("name") = "" Then Return False
             Select Case If(TagName = "INPUT", InputType(), TagName)
-                Case "submit", "button", "reset", "image"
+                Case "submit"
                     Return Me Is button
                 Case "checkbox", "radio"
                     Return Checked
@@ -152,7 +152,7 @@ Namespace Global.System.Windows.Forms
         End Function
 
         Private Shared Function Escape(value As String, encoding As Text.Encoding) As String
-            Return String.Concat(encoding.GetBytes(value).Select(Function(b) If(Char.IsLetterOrDigit(ChrW(b)) AndAlso b < 128, ChrW(b).ToString(), "%" & b.ToString("X2"))))
+            Return String.Concat(encoding.GetBytes(value).Select(Function(b) "%" & b.ToString("X2")))
         End Function
     End Class
 
