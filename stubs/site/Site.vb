@@ -81,17 +81,18 @@ Module Site
                     SubmitButton("　　　　出品に戻る　　　　") & "</form>")
             Case "/_done"
                 If draft Is Nothing Then Exit Select
-                Console.WriteLine(If(listing.StartsWith("/_ia_r"), "listing: relist of item ", "listing: new in category ") &
+                Dim relist = listing.StartsWith("/_ia_r")
+                Console.WriteLine(If(relist, "listing: relist of item ", "listing: new in category ") &
                     Regex.Match(listing, "=(.*)").Groups(1).Value)
                 For Each field In draft
                     Console.WriteLine("  " & field.Key & "=" & Regex.Replace(field.Value, "\r?\n", "\n"))
                 Next
                 Console.WriteLine("  shipping=" & String.Join(" ", shipping))
                 Console.WriteLine("  images=" & String.Join(", ", images))
-                If listing.StartsWith("/_ex1") Then items.Add({(items.Count + 1).ToString(), draft("ttl"), draft("pri"), draft("upri"), draft("cmt")})
+                If Not relist Then items.Add({(items.Count + 1).ToString(), draft("ttl"), draft("pri"), draft("upri"), draft("cmt")})
                 draft = Nothing
                 images.Clear()
-                Return Layout(If(listing.StartsWith("/_ia_r"), "<p>再出品を受け付けました</p>", "<p>出品が完了しました</p>"))
+                Return Layout(If(relist, "<p>再出品を受け付けました</p>", "<p>出品が完了しました</p>"))
         End Select
         Return "<html><body><h1>404</h1></body></html>"
     End Function
