@@ -43,13 +43,13 @@ Public Class ListingTests
     End Sub
 
     <Fact>
-    Public Sub ListingForm_FillsEveryField_AndCompletes()
+    Public Sub ListingForm_FillsEveryField_AndCompletesWithNoImageToUpload()
         Using desktop As New Desktop("mbokSIN.exe", Items)
             desktop.Run(Values("1", "5000", "2", "一<BR>二<Br>三<bR>四<br>五", "3", "4", "4", "100", "7", "1200", "8", "0", "9", "5",
                                "18", "2", "19", "3", "35", "3", "36", "1"))
             Assert.Equal("2", desktop.Result())
-            Assert.Equal({"新品", "一\n二\n三\n四\n五", "2", "3", "4000", "100", "1", "1200", "3", "1", "5000", "5", "0"},
-                         desktop.Stored("ttl", "cmt", "retry_init", "item_num", "wei", "siz", "t2", "pri", "item_condition", "ship_fee_free_flg", "upri", "period", "hour"))
+            Assert.Equal({"新品", "一\n二\n三\n四\n五", "2", "3", "4000", "100", "1", "1200", "3", "1", "5000", "5", "0", ""},
+                         desktop.Stored("ttl", "cmt", "retry_init", "item_num", "wei", "siz", "t2", "pri", "item_condition", "ship_fee_free_flg", "upri", "period", "hour", "images"))
             desktop.Run(Values("8", "0", "33", "True"))
             Assert.Equal({"", "12", "(not sent)"}, desktop.Stored("upri", "hour", "t2"))
         End Using
