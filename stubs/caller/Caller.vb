@@ -6,12 +6,13 @@ Public Module Caller
     Sub Main(args As String())
         Dim exe = IO.Path.GetFullPath(args(0))
         Dim relist = IO.Path.GetFileName(exe).ToLowerInvariant() = "mboksai.exe"
-        Dim handOff = IO.Path.Combine(IO.Path.GetDirectoryName(exe), If(relist, "mbok_sai.txt", "mbok_sin.txt"))
-        IO.File.WriteAllText(handOff, EncryptString(IO.File.ReadAllText(args(1)), If(relist, "Dje4OUsr", "YOUR_DECRYPTION_KEY")))
+        Dim folder = IO.Path.GetDirectoryName(exe)
+        Dim handOff = If(relist, "mbok_sai.txt", "mbok_sin.txt")
+        IO.File.WriteAllText(IO.Path.Combine(folder, handOff), EncryptString(IO.File.ReadAllText(args(1)), If(relist, "Dje4OUsr", "YOUR_DECRYPTION_KEY")))
         Using program = Process.Start(New ProcessStartInfo(exe) With {.UseShellExecute = False})
             program.WaitForExit()
         End Using
-        Console.WriteLine(IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(exe), "re_" & IO.Path.GetFileName(handOff))))
+        Console.WriteLine(IO.File.ReadAllText(IO.Path.Combine(folder, "re_" & handOff)))
     End Sub
 
     ' AES with the key and the IV both made from the key text, as the programs' DecryptString
