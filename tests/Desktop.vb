@@ -83,6 +83,12 @@ Friend NotInheritable Class Desktop
         Return text.Split({"---------------------------"}, StringSplitOptions.None)(2).Trim()
     End Function
 
+    ' The text on the system clipboard, once the program shows a message box.
+    Public Function ClipboardOnMessage() As String
+        Window(Function(title) Not title.StartsWith("["))
+        Return Tool("xclip", "-o -selection clipboard")
+    End Function
+
     ' Clicks 出品停止: Button1 stands at (734, 12), 110 x 39, on the designer's 884 x 461 client
     ' area, which Mono scales with the font.
     Public Sub PressStop()

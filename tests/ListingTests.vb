@@ -66,8 +66,11 @@ Public Class ListingTests
     End Sub
 
     <Fact>
-    Public Sub Password_IsPastedWhenTheSiteAsksForIt()
+    Public Sub Password_IsPastedWhenTheSiteAsksForIt_AndLeftOffTheClipboard()
         Using desktop As New Desktop("mbokSIN.exe", Items, "pw-456")
+            desktop.Run(Values("38", "pw-456", "34", "True"))
+            Assert.DoesNotContain("pw-456", desktop.ClipboardOnMessage())
+            desktop.MessageThenClose()
             desktop.Run(Values("38", "pw-456"))
             Assert.Equal("2", desktop.Result())
             Assert.Equal({"new in category 2084"}, desktop.Stored("listing"))

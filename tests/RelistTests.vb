@@ -73,8 +73,11 @@ Public Class RelistTests
     End Sub
 
     <Fact>
-    Public Sub Password_IsPastedWhenTheSiteAsksForIt()
+    Public Sub Password_IsPastedWhenTheSiteAsksForIt_AndLeftOffTheClipboard()
         Using desktop As New Desktop("mbokSAI.exe", Item, "pw-123")
+            desktop.Run(Values("23", "pw-123", "24", "True"))
+            Assert.DoesNotContain("pw-123", desktop.ClipboardOnMessage())
+            Assert.Equal("「確認で停止」のため、最終画面で停止しました。", desktop.MessageThenClose())
             desktop.Run(Values("23", "pw-123"))
             Assert.Equal("2", desktop.Result())
             Assert.Equal({"relist of item 1001"}, desktop.Stored("listing"))

@@ -208,6 +208,7 @@ Public Class Form1
                     'クリップボードから貼り付け
                     SendKeys.Send("^v")
                     SleepDoEvents(1000)
+                    Clipboard.Clear()
                     SendKeys.Send("{ENTER}")
                     Exit Sub
 

@@ -203,6 +203,7 @@ Public Class Form1
             Clipboard.SetText(mbok_sinki_data_ukewatasi(38))
             SendKeys.Send("^v")
             SleepDoEvents(1000)
+            Clipboard.Clear()
             SendKeys.Send("{ENTER}")
             Exit Sub
         End If
