@@ -64,6 +64,15 @@ Public Class RelistTests
     End Sub
 
     <Fact>
+    Public Sub ItemPage_WithNoDescriptionToTake_LeavesTheFormsOwnToAppendTo()
+        Using desktop As New Desktop("mbokSAI.exe", Item.Replace("説明<br>二行目", ""))
+            desktop.Run(Values("11", "True", "18", "【後】"))
+            Assert.Equal("説明文の取得・変換に失敗しました。", desktop.Message())
+            Assert.Equal({"【後】"}, desktop.Stored("new_item_comment"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShippingChange_StoresTheMethodsOfTheLetters_ThenRelists()
         Using desktop As New Desktop("mbokSAI.exe", Item)
             desktop.Run(Values("27", "True", "25", "AB", "26", "ａｃi", "10", "出品者負担"))

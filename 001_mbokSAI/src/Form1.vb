@@ -403,6 +403,7 @@ Public Class Form1
         Catch ex As Exception
             Dim str As String = "説明文の取得・変換に失敗しました。"
             MsgBox(str)
+            setumeibun = doc.All("new_item_comment").GetAttribute("value")
         End Try
 
         If TBox12 <> Nothing Then
