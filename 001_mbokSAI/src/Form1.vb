@@ -401,8 +401,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            Dim str As String = "説明文の取得・変換に失敗しました。"
-            MsgBox(str)
+            MsgBox("説明文の取得・変換に失敗しました。")
             setumeibun = doc.All("new_item_comment").GetAttribute("value")
         End Try
 
@@ -621,13 +620,11 @@ Public Class Form1
         Dim A, InstrINT As Integer
         Dim TargetString As String
         Dim Gifonly As String
-        Dim Gifonly2 As String
         While HasString(str, "<img src=")
             InstrINT = InStr(str, "<img src=")
             A = InStr(InstrINT, str, ">")
             A = A - InstrINT
             TargetString = str.Substring(InstrINT - 1, A + 1)
-            InstrINT = 0
             InstrINT = InStr(TargetString, ".gif")
 
             If InstrINT = 0 Then
@@ -635,9 +632,8 @@ Public Class Form1
             End If
 
             Gifonly = TargetString.Substring(InstrINT - 4, 3)
-            Gifonly2 = Gifonly
 
-            Select Case Gifonly2
+            Select Case Gifonly
                 Case "001"
                     str = str.Replace(TargetString, ChrW(&HE737))
                 Case "002"
