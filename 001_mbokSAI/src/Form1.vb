@@ -468,7 +468,7 @@ Public Class Form1
                     If WebBrowser1.Document.GetElementsByTagName("SELECT")(m).GetAttribute("name") = "period" Then
                         If nitiji_sin_housiki Then
 
-                            WebBrowser1.Document.GetElementsByTagName("SELECT")(m).SetAttribute("VALUE", CType(sai_hi, String))
+                            WebBrowser1.Document.GetElementsByTagName("SELECT")(m).SetAttribute("VALUE", sai_hi)
 
                         Else
 
@@ -499,7 +499,7 @@ Public Class Form1
 
                         If nitiji_sin_housiki Then
 
-                            WebBrowser1.Document.GetElementsByTagName("SELECT")(m).SetAttribute("VALUE", CType(0, String))
+                            WebBrowser1.Document.GetElementsByTagName("SELECT")(m).SetAttribute("VALUE", "0")
 
 
                         Else
@@ -526,7 +526,7 @@ Public Class Form1
 
                         If nitiji_sin_housiki Then
 
-                            WebBrowser1.Document.GetElementsByTagName("SELECT")(m).SetAttribute("VALUE", CType(sai_ji, String))
+                            WebBrowser1.Document.GetElementsByTagName("SELECT")(m).SetAttribute("VALUE", sai_ji)
 
                         Else
                             If sai_ji >= 6 Then
@@ -547,7 +547,7 @@ Public Class Form1
         WebBrowser1.Document.All("retry_init").SetAttribute("value", sai_kaisuu.ToString())
         If sai_kosuuhenkou Then
             Try
-                doc.All("item_num").InnerText = (sai_kosuu)
+                doc.All("item_num").InnerText = sai_kosuu
             Catch ex As Exception
             End Try
         End If

@@ -81,7 +81,7 @@ Public Class Form1
             Dim j As Integer = 0
             Dim i As Integer
             For i = 0 To bytes.Length - 1
-                newBytes(j) = CType(newBytes(j) Xor bytes(i), Byte)
+                newBytes(j) = newBytes(j) Xor bytes(i)
                 j += 1
                 If newBytes.Length <= j Then
                     j = 0
