@@ -56,13 +56,13 @@ Public Class Form1
     Dim hassou_zenbu_syutoku As Boolean = False
     Dim syutoku_jyun As Integer
     Dim mbok_i_emoji As Boolean
-    Dim ComboBox_mobapei As Integer
-    Dim ChBo2 As Boolean
+    Dim mobapei_sentaku As Integer
+    Dim sokketu_kesu As Boolean
     Dim nitiji_sin_housiki As Boolean
-    Dim ChBo7 As Boolean
-    Dim TBox12 As String
-    Dim TBox26 As String
-    Dim TBox27 As String
+    Dim setumei_zensakujyo As Boolean
+    Dim mbok_kakikae As String
+    Dim setumei_sentou As String
+    Dim setumei_matubi As String
     Dim mbok_kakikae_moto As String
     Dim mbok_kakikae_henkou_go As String
     Dim mbok_kakikae_hankaku As Boolean
@@ -162,13 +162,13 @@ Public Class Form1
         sai_jyoutai_suuti = mbok_sai_data_ukewatasi(9)
         sai_souryou_suuti = mbok_sai_data_ukewatasi(10)
         mbok_i_emoji = mbok_sai_data_ukewatasi(11)
-        ComboBox_mobapei = mbok_sai_data_ukewatasi(12)
-        ChBo2 = mbok_sai_data_ukewatasi(13)
+        mobapei_sentaku = mbok_sai_data_ukewatasi(12)
+        sokketu_kesu = mbok_sai_data_ukewatasi(13)
         nitiji_sin_housiki = mbok_sai_data_ukewatasi(14)
-        ChBo7 = mbok_sai_data_ukewatasi(15)
-        TBox12 = mbok_sai_data_ukewatasi(16)
-        TBox26 = mbok_sai_data_ukewatasi(17)
-        TBox27 = mbok_sai_data_ukewatasi(18)
+        setumei_zensakujyo = mbok_sai_data_ukewatasi(15)
+        mbok_kakikae = mbok_sai_data_ukewatasi(16)
+        setumei_sentou = mbok_sai_data_ukewatasi(17)
+        setumei_matubi = mbok_sai_data_ukewatasi(18)
         mbok_kakikae_moto = mbok_sai_data_ukewatasi(19)
         mbok_kakikae_henkou_go = mbok_sai_data_ukewatasi(20)
         mbok_kakikae_hankaku = mbok_sai_data_ukewatasi(21)
@@ -405,7 +405,7 @@ Public Class Form1
             setumeibun = doc.All("new_item_comment").GetAttribute("value")
         End Try
 
-        If TBox12 <> Nothing Then
+        If mbok_kakikae <> Nothing Then
             If mbok_kakikae_hankaku = True Then
                 setumeibun = StrConv(setumeibun, VbStrConv.Narrow, 1041)
             End If
@@ -425,18 +425,18 @@ Public Class Form1
         '商品説明文「説明文をすべて削除する」チェック
         setumeibun = setumeibun.Replace("~", "～")
 
-        If ChBo7 Then
+        If setumei_zensakujyo Then
             setumeibun = ""
             doc.All("new_item_comment").InnerText = setumeibun
         End If
         '新説明文追加
-        If TBox26 <> Nothing Then
-            setumeibun = TBox26 & setumeibun
+        If setumei_sentou <> Nothing Then
+            setumeibun = setumei_sentou & setumeibun
             doc.All("new_item_comment").InnerText = setumeibun
         End If
         '新説明文追記（末尾）
-        If TBox27 <> Nothing Then
-            setumeibun = setumeibun & TBox27
+        If setumei_matubi <> Nothing Then
+            setumeibun = setumeibun & setumei_matubi
             doc.All("new_item_comment").InnerText = setumeibun
         End If
 
@@ -445,7 +445,7 @@ Public Class Form1
         doc.All("new_item_title").InnerText = sai_taitoru
 
         If sai_sokketu = 99999999 Then
-            If ChBo2 Then
+            If sokketu_kesu Then
                 doc.All("upri").InnerText = ""
             End If
 
@@ -553,11 +553,11 @@ Public Class Form1
         End If
 
         Try
-            If ComboBox_mobapei = 0 Then
+            If mobapei_sentaku = 0 Then
                 Dim element = WebBrowser1.Document.Forms(1).DomElement("t2")
                 element.Checked = True
             End If
-            If ComboBox_mobapei = 1 Then
+            If mobapei_sentaku = 1 Then
                 Dim element = WebBrowser1.Document.Forms(1).DomElement("t2")
                 element.Checked = False
             End If
