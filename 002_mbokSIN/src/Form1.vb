@@ -118,32 +118,32 @@ Public Class Form1
 
 #Region "読み込み or 閉じる"
 
-    Private Sub Dialog_sinki_up_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
-        Dim I As String
+    Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        Dim str As String
 
         ' syuppin_ok is checked before teisi, so a completed listing reports "2" even if stop was
         ' pressed. The file is overwritten each time.
         If syuppin_ok Then  '完了して終了なら「２」
-            I = "2"
+            str = "2"
         Else
             If teisi Then    '「停止」終了なら「１」・・・価格見直しなどでの終了
-                I = "1"
+                str = "1"
             Else
-                I = "3" '×でエラー終了の場合は「３」
+                str = "3" '×でエラー終了の場合は「３」
             End If
         End If
 
         ' The caller reads this code: 1 stopped, 2 listed, 3 anything else, including closing the
         ' window.
         Dim SW As New StreamWriter(exe_iti & "\re_mbok_sin.txt", False, System.Text.Encoding.GetEncoding("shift_jis"))
-        SW.Write(I)
+        SW.Write(str)
         SW.Close()
 
     End Sub
 
 #End Region
 
-    Private Sub Dialog_sinki_up_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.Activate()
 
         If Not System.IO.File.Exists(exe_iti & "\mbok_sin.txt") Then
